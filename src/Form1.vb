@@ -306,10 +306,11 @@ Public Class Form1
             'データ受信完了
             endFlg = InStr(ReceiveBuf, vbCrLf & vbCrLf)
             If endFlg > 0 Then
-                'Sendメソッド
-                Send(SocketHandler, StateObj.sb.ToString, ClientAccesses)
-
                 StateObj.sb.Remove(0, StateObj.sb.Length)
+                'Keep-Alive用 次の要求を受信
+                SocketHandler.BeginReceive(StateObj.buffer, 0, 1024, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf CallbackReceive), StateObj)
+                'Sendメソッド
+                Send(SocketHandler, ReceiveBuf, ClientAccesses)
             Else
                 SocketHandler.BeginReceive(StateObj.buffer, 0, 1024, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf CallbackReceive), StateObj)
             End If
@@ -639,11 +640,11 @@ Public Class Form1
         Try
 
             'データの受信
-            networkStream.Read(data, 0, CliSock.ReceiveBufferSize)
+            Dim ReadCount As Integer = networkStream.Read(data, 0, CliSock.ReceiveBufferSize)
 
             Dim SReadStr As String
             'バイナリデータを文字列へ変換する
-            SReadStr = System.Text.Encoding.Default.GetString(data)
+            SReadStr = System.Text.Encoding.Default.GetString(data, 0, ReadCount)
             '画面表示
             FlName = UCase(Mid(SReadStr, 1, InStr(SReadStr, " ") - 1))
             '

@@ -1,0 +1,50 @@
+<Collection("program")>
+Public Class WebTests
+    Private ReadOnly Program As RunningProgram
+
+    Public Sub New(ByVal program As RunningProgram)
+        Me.Program = program
+    End Sub
+
+    <Fact>
+    Public Sub TextPageComesWithHeadersOnAConnectionKeptAlive()
+        File.WriteAllText(Path.Combine(WebFolder, "page.txt"), "テキストのページ", SJIS)
+        Using client As New TcpClient("127.0.0.1", 11000)
+            Dim stream As NetworkStream = client.GetStream
+            For Each close As String In {"", "", "", "Connection: close" & vbCrLf}
+                Dim bytes As Byte() = SJIS.GetBytes("GET /page.txt HTTP/1.1" & vbCrLf & close & vbCrLf)
+                stream.Write(bytes, 0, bytes.Length)
+                Dim answer As String = ReadResponse(stream)
+                Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf, answer)
+                Assert.Contains("Content-Type: text/html; charset=shift_jis" & vbCrLf, answer)
+                Assert.EndsWith(vbCrLf & vbCrLf & "テキストのページ", answer)
+            Next
+            Assert.Equal(0, ReadToEnd(stream).Length)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IdleConnectionIsClosedByTheKeepAliveTimer()
+        Using client As New TcpClient("127.0.0.1", 11000)
+            Dim started As Date = Now
+            Assert.Equal(0, ReadToEnd(client.GetStream).Length)
+            Assert.InRange((Now - started).TotalSeconds, 1, 8)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OtherFileComesBackByteForByte()
+        Dim picture(299) As Byte
+        For i As Integer = 0 To 299
+            picture(i) = CByte(i Mod 256)
+        Next
+        File.WriteAllBytes(Path.Combine(WebFolder, "picture.png"), picture)
+        Assert.Equal(picture, Http("GET /picture.png HTTP/1.1"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingFileAndPathOutsideAnswerWithTheException()
+        Assert.Contains("FileNotFoundException", SJIS.GetString(Http("GET /missing.html HTTP/1.1")))
+        Assert.Contains("UnauthorizedAccessException", SJIS.GetString(Http("GET /../outside.png HTTP/1.1")))
+    End Sub
+End Class
