@@ -468,7 +468,7 @@ Public Class Form1
         & "Server: .NET Web Server" & CPARAM
         strRet = strRet & "Date: " & Format(Now, "R") & CPARAM
         strRet = strRet & "Last-Modified: " & Format(File.GetLastWriteTime(strFilePath), "R") & CPARAM
-        strRet = strRet & "Content-Length: " & FileLen(strFilePath) & CPARAM
+        strRet = strRet & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(strData) & CPARAM
         'Connection: close が送られてきた場合は通信を中断
         'Keep-Aliveは常に有効
         If ConCloseFlg = True Then
