@@ -5,18 +5,18 @@ Public Module Program
     Public ReadOnly SJIS As Text.Encoding = Text.Encoding.GetEncoding("shift_jis")
     Public ReadOnly WebFolder As String = Path.GetDirectoryName(GetType(AsyncServer.Form1).Assembly.Location)
 
-    'Form1 on a window thread of its own, as Application.Run shows it; returns once its manager port answers.
+    'Form1 on a window thread of its own, as Application.Run shows it; returns once it is shown and its manager port answers.
     Public Function RunProgram() As AsyncServer.Form1
         Dim form As AsyncServer.Form1 = Nothing
-        Dim loaded As New ManualResetEvent(False)
+        Dim shown As New ManualResetEvent(False)
         Dim ui As New Thread(Sub()
                                  form = New AsyncServer.Form1
-                                 AddHandler form.Load, Sub() loaded.Set()
+                                 AddHandler form.Shown, Sub() shown.Set()
                                  Application.Run(form)
                              End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        Assert.True(loaded.WaitOne(30000), "Form1 did not load")
+        Assert.True(shown.WaitOne(30000), "Form1 was not shown")
         form.Tag = ui
         WaitUntil(Function()
                       Try
