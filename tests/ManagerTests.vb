@@ -1,11 +1,5 @@
 <Collection("program")>
 Public Class ManagerTests
-    Private ReadOnly Program As RunningProgram
-
-    Public Sub New(ByVal program As RunningProgram)
-        Me.Program = program
-    End Sub
-
     <Fact>
     Public Sub StopAndStartAnswerWhetherAlreadySo()
         Assert.Equal("停止しました", Manager("/stop/"))

@@ -1,11 +1,5 @@
 <Collection("program")>
 Public Class WebAppTests
-    Private ReadOnly Program As RunningProgram
-
-    Public Sub New(ByVal program As RunningProgram)
-        Me.Program = program
-    End Sub
-
     Private Shared Function Body(ByVal answer As Byte()) As String
         Dim text As String = SJIS.GetString(answer)
         Return text.Substring(text.IndexOf(vbCrLf & vbCrLf) + 4)

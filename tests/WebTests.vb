@@ -1,11 +1,5 @@
 <Collection("program")>
 Public Class WebTests
-    Private ReadOnly Program As RunningProgram
-
-    Public Sub New(ByVal program As RunningProgram)
-        Me.Program = program
-    End Sub
-
     <Fact>
     Public Sub TextPageComesWithHeadersOnAConnectionKeptAlive()
         File.WriteAllText(Path.Combine(WebFolder, "page.txt"), "テキストのページ", SJIS)
