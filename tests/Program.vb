@@ -68,6 +68,12 @@ Public Module Program
         End Using
     End Function
 
+    'The body of an answer: what follows its head.
+    Public Function Body(ByVal answer As Byte()) As String
+        Dim text As String = SJIS.GetString(answer)
+        Return text.Substring(text.IndexOf(vbCrLf & vbCrLf) + 4)
+    End Function
+
     'One answer on a connection kept alive: its head, and as many bytes of body as Content-Length says.
     Public Function ReadResponse(ByVal stream As Stream) As String
         stream.ReadTimeout = 10000

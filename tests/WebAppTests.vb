@@ -1,10 +1,5 @@
 <Collection("program")>
 Public Class WebAppTests
-    Private Shared Function Body(ByVal answer As Byte()) As String
-        Dim text As String = SJIS.GetString(answer)
-        Return text.Substring(text.IndexOf(vbCrLf & vbCrLf) + 4)
-    End Function
-
     <Fact>
     Public Sub Webapp1ShowsPostedValues()
         Dim page As String = Body(Http("POST /webapp.shtml HTTP/1.1" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf & vbCrLf & "param1=%82%B1%82%F1%82%C9%82%BF%82%CD&param2=two+words"))

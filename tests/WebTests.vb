@@ -46,9 +46,8 @@ Public Class WebTests
     Public Sub PageWhoseTagGivesMoreComesWholeWithItsLength()
         File.WriteAllText(Path.Combine(WebFolder, "longer.shtml"), "<% webapp1 %>の後", SJIS)
         Dim answer As Byte() = Http("POST /longer.shtml HTTP/1.1" & vbCrLf & vbCrLf & "param1=%82%A0%82%A2%82%A4%82%A6%82%A8&param2=longer+than+the+tag")
-        Dim head As String = SJIS.GetString(answer).Split({vbCrLf & vbCrLf}, 2, StringSplitOptions.None)(0)
-        Dim body As String = SJIS.GetString(answer, SJIS.GetByteCount(head) + 4, answer.Length - SJIS.GetByteCount(head) - 4)
-        Assert.Equal("<b>あいうえお<br>longer than the tag</b>の後", body)
-        Assert.Contains("Content-Length: " & SJIS.GetByteCount(body) & vbCrLf, head)
+        Dim page As String = Body(answer)
+        Assert.Equal("<b>あいうえお<br>longer than the tag</b>の後", page)
+        Assert.Contains("Content-Length: " & SJIS.GetByteCount(page) & vbCrLf & "Connection: close", SJIS.GetString(answer))
     End Sub
 End Class
