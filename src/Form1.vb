@@ -116,10 +116,10 @@ Public Class Form1
         ParamTimeOut = Val(txtTime.Text)
         '
         Timer1.Interval = Val(txtInterval.Text) * 1000
-        'スレッド数だけスレッドのループに入る
+        'スレッド数だけスレッドのループに入る(スレッドごとにイベントを持つ)
         MREventReceiveList = New ArrayList
         For i = 0 To ThreadNumber - 1
-            MREventReceiveList.Add(MREventReceive)
+            MREventReceiveList.Add(New Threading.ManualResetEvent(False))
             ReDim Preserve ReceiveThread(i + 1)
             '
             ReDim Preserve ThreadUserCount(i + 1)
@@ -264,7 +264,8 @@ Public Class Form1
     End Sub
     ''Receive Start----------------------------------------
     Private Sub Receive()
-        MREventReceive = MREventReceiveList(MREventReceiveList.Count - 1)
+        'このスレッドのイベント
+        Dim MREventReceive As Threading.ManualResetEvent = MREventReceiveList(Array.IndexOf(ReceiveThread, Threading.Thread.CurrentThread))
         'Receive象を取得するループ
         Do While True
             'Receive象が取得されるまでブロック
@@ -322,13 +323,16 @@ Public Class Form1
         'クライアントにデータを送信
         Dim byteData As Byte()
 
-        byteData = GetSendData(data)
-        SocketHandler.BeginSend(byteData, 0, byteData.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf CallbackSend), SocketHandler)
+        '要求ごとの変数(パラメータ・クッキー・Connection: close)は共有なので一度に一つの要求だけ処理
+        SyncLock Me
+            byteData = GetSendData(data)
+            SocketHandler.BeginSend(byteData, 0, byteData.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf CallbackSend), New Object() {SocketHandler, ConCloseFlg})
+        End SyncLock
     End Sub
 
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
         Dim cnt As Integer
-        Dim ClSocket As Net.Sockets.Socket = ar.AsyncState
+        Dim ClSocket As Net.Sockets.Socket = ar.AsyncState(0)
         Dim i As Integer
         'Keep-Alive用
         Dim j As Integer
@@ -343,7 +347,7 @@ Public Class Form1
             End If
         Next
         'Keep-Alive用
-        If ConCloseFlg = True Then
+        If ar.AsyncState(1) = True Then
             ThreadUserCount(Thread_ClientAccesses(ObjIndex + 1)) -= 1
             For j = ObjIndex + 1 To ClientAccesses.Count - 1
                 Thread_ClientAccesses(j) = Thread_ClientAccesses(j + 1)
@@ -359,7 +363,8 @@ Public Class Form1
     End Sub
     'プログラム本体
     Private Function GetSendData(ByVal strBuf As String) As Byte()
-        Dim bData() As Byte
+        'GET,POST以外のメソッドには未実装と応答
+        Dim bData() As Byte = System.Text.Encoding.Default.GetBytes("HTTP/1.1 501 Not Implemented" & CPARAM & "Content-Length: 0" & CPARAM & CPARAM)
         'Connection: close の送受信の有無初期化
         ConCloseFlg = False
         'GET,POSTパラメータ分析用
@@ -411,7 +416,7 @@ Public Class Form1
                     'ファイル読み込みに失敗した場合
                     DispDataBuf = ex.ToString & CPARAM
                     Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
-                    sHttpResp = "HTTP/1.1 200 OK" & CPARAM & CPARAM & ex.ToString()
+                    sHttpResp = "HTTP/1.1 404 Not Found" & CPARAM & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(ex.ToString()) & CPARAM & CPARAM & ex.ToString()
                     bData = System.Text.Encoding.Default.GetBytes(sHttpResp)
                     Return bData
                 End Try
@@ -429,13 +434,15 @@ Public Class Form1
                 Dim br As BinaryReader
                 Try
                     FilePath = GetServicePath(ReadFileName)
-                    br = New BinaryReader(File.Open(FilePath, FileMode.Open))
+                    br = New BinaryReader(File.OpenRead(FilePath))
                     bData = br.ReadBytes(CInt(FileLen(FilePath)))
                     br.Close()
+                    'HTTPレスポンスヘッダを付ける
+                    bData = System.Text.Encoding.Default.GetBytes("HTTP/1.1 200 OK" & CPARAM & "Content-Length: " & bData.Length & CPARAM & CPARAM).Concat(bData).ToArray()
                 Catch ex As Exception
                     DispDataBuf = ex.ToString & CPARAM
                     Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
-                    sHttpResp = "HTTP/1.1 200 OK" & CPARAM & "Connection: close" & CPARAM & CPARAM & ex.ToString
+                    sHttpResp = "HTTP/1.1 404 Not Found" & CPARAM & "Connection: close" & CPARAM & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(ex.ToString) & CPARAM & CPARAM & ex.ToString
                     bData = System.Text.Encoding.Default.GetBytes(sHttpResp)
                     Return bData
                 End Try
@@ -466,8 +473,8 @@ Public Class Form1
         'HTTPレスポンスヘッダ
         strRet = "HTTP/1.1 200 OK" & CPARAM _
         & "Server: .NET Web Server" & CPARAM
-        strRet = strRet & "Date: " & Format(Now, "R") & CPARAM
-        strRet = strRet & "Last-Modified: " & Format(File.GetLastWriteTime(strFilePath), "R") & CPARAM
+        strRet = strRet & "Date: " & Format(Now.ToUniversalTime, "R") & CPARAM
+        strRet = strRet & "Last-Modified: " & Format(File.GetLastWriteTimeUtc(strFilePath), "R") & CPARAM
         strRet = strRet & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(strData) & CPARAM
         'Connection: close が送られてきた場合は通信を中断
         'Keep-Aliveは常に有効
@@ -592,7 +599,7 @@ Public Class Form1
     'マネージャー------------------------------------------
     Private Sub OnManagerStart()
         [Continue] = True
-        Tlistener = New Net.Sockets.TcpListener(ConPortNumber)
+        Tlistener = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, ConPortNumber)
         'マネージャースレッド生成
         ListenThread = New Threading.Thread(New Threading.ThreadStart(AddressOf ListenerStart))
         'マネージャー接続待ち開始
@@ -926,7 +933,7 @@ Public Class Form1
         'Webアプリサンプルとしてフォームからの応答を表示する
         Dim strSend As String
 
-        strSend = "<b>" & FormRequest("param1") & "<br>" & FormRequest("param2") & "</b>"
+        strSend = "<b>" & HtmlEncode(FormRequest("param1")) & "<br>" & HtmlEncode(FormRequest("param2")) & "</b>"
 
         Return strSend
     End Function
@@ -957,7 +964,13 @@ Public Class Form1
             daOLEDB.SelectCommand = ObjCmd
             'アダプターからDataTableへ読み込んで、出力
             Dim ds As DataSet = New DataSet()
-            daOLEDB.Fill(ds, "WebAppDataTable")
+            Try
+                daOLEDB.Fill(ds, "WebAppDataTable")
+            Catch ex As Exception
+                Return HtmlEncode(ex.Message)
+            Finally
+                ObjCn.Close()
+            End Try
             Dim dt As DataTable = ds.Tables("WebAppDataTable")
             For X = 0 To dt.Rows.Count - 1
                 For Y = 0 To dt.Columns.Count - 1
@@ -982,7 +995,7 @@ Public Class Form1
     Private Function WebApp4() As String
         'クッキーの読み込み
         Dim strSend As String
-        strSend = CookieRequest("ck_name1") & "<br>" & CookieRequest("ck_name2")
+        strSend = HtmlEncode(CookieRequest("ck_name1")) & "<br>" & HtmlEncode(CookieRequest("ck_name2"))
 
         Return strSend
     End Function

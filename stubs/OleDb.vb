@@ -12,6 +12,10 @@ Namespace Global.System.Data.OleDb
             Sqlite = New Mono.Data.Sqlite.SqliteConnection(source.ConnectionString)
             Sqlite.Open()
         End Sub
+
+        Public Sub Close()
+            Sqlite.Close()
+        End Sub
     End Class
 
     Public Class OleDbCommand

@@ -12,6 +12,7 @@ Public Class ManagerTests
     <Fact>
     Public Sub GetinfoShowsPortFolderAndStatus()
         Assert.Equal("<?xml version=""1.0""?><webserver><portnumber>11000</portnumber><dir>" & WebFolder & "/</dir><status>1</status></webserver>", Manager("/getinfo/"))
+        Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.2", 8777))
     End Sub
 
     <Fact>

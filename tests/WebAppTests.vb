@@ -2,12 +2,14 @@
 Public Class WebAppTests
     <Fact>
     Public Sub Webapp1ShowsPostedValues()
-        Dim page As String = Body(Http("POST /webapp.shtml HTTP/1.1" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf & vbCrLf & "param1=%82%B1%82%F1%82%C9%82%BF%82%CD&param2=two+words"))
-        Assert.Contains("<b>こんにちは<br>two words</b>", page)
+        Dim page As String = Body(Http("POST /webapp.shtml HTTP/1.1" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf & vbCrLf & "param1=%82%B1%82%F1%82%C9%82%BF%82%CD&param2=two+%3Cwords%3E"))
+        Assert.Contains("<b>こんにちは<br>two &lt;words&gt;</b>", page)
+        Tasks.Parallel.For(0, 8, Sub(i) Assert.Contains("<b>" & i & "<br>" & i & "</b>", Body(Http("POST /webapp.shtml HTTP/1.1" & vbCrLf & vbCrLf & "param1=" & i & "&param2=" & i))))
     End Sub
 
     <Fact>
     Public Sub Webapp2ListsTheRowsOfTheTableNamed()
+        Assert.Contains("</html>", Body(Http("GET /webapp.shtml?table_name=Nothing HTTP/1.1")))
         Assert.Contains("1,Speedy Express,(503) 555-9831,<br>2,United Package,(503) 555-3199,<br>3,Federal Shipping,(503) 555-9931,<br>", Body(Http("GET /webapp.shtml?table_name=Shippers HTTP/1.1")))
         Assert.DoesNotContain("Speedy Express", Body(Http("GET /webapp.shtml HTTP/1.1")))
     End Sub

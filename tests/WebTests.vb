@@ -7,7 +7,9 @@ Public Class WebTests
             Dim stream As NetworkStream = client.GetStream
             For Each close As String In {"", "", "", "Connection: close" & vbCrLf}
                 Dim bytes As Byte() = SJIS.GetBytes("GET /page.txt HTTP/1.1" & vbCrLf & close & vbCrLf)
-                stream.Write(bytes, 0, bytes.Length)
+                stream.Write(bytes, 0, 5)
+                Thread.Sleep(200)
+                stream.Write(bytes, 5, bytes.Length - 5)
                 Dim answer As String = ReadResponse(stream)
                 Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf, answer)
                 Assert.Contains("Content-Type: text/html; charset=shift_jis" & vbCrLf, answer)
@@ -33,13 +35,22 @@ Public Class WebTests
             picture(i) = CByte(i Mod 256)
         Next
         File.WriteAllBytes(Path.Combine(WebFolder, "picture.png"), picture)
-        Assert.Equal(picture, Http("GET /picture.png HTTP/1.1"))
+        Assert.Equal(SJIS.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 300" & vbCrLf & vbCrLf).Concat(picture).ToArray(), Http("GET /picture.png HTTP/1.1"))
     End Sub
 
     <Fact>
-    Public Sub MissingFileAndPathOutsideAnswerWithTheException()
-        Assert.Contains("FileNotFoundException", SJIS.GetString(Http("GET /missing.html HTTP/1.1")))
-        Assert.Contains("UnauthorizedAccessException", SJIS.GetString(Http("GET /../outside.png HTTP/1.1")))
+    Public Sub MissingFilePathOutsideAndOtherMethodAnswerOnAConnectionKeptAlive()
+        Dim answers As New Collections.Generic.List(Of String)
+        Using client As New TcpClient("127.0.0.1", 11000)
+            For Each request As String In {"GET /missing.html", "GET /../outside.png", "HEAD /missing.html"}
+                Dim bytes As Byte() = SJIS.GetBytes(request & " HTTP/1.1" & vbCrLf & vbCrLf)
+                client.GetStream.Write(bytes, 0, bytes.Length)
+                answers.Add(ReadResponse(client.GetStream))
+            Next
+        End Using
+        Assert.Matches("^HTTP/1.1 404 Not Found\r\n(.|\n)*FileNotFoundException", answers(0))
+        Assert.Matches("^HTTP/1.1 404 Not Found\r\n(.|\n)*UnauthorizedAccessException", answers(1))
+        Assert.StartsWith("HTTP/1.1 501 Not Implemented", answers(2))
     End Sub
 
     <Fact>
