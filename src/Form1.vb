@@ -54,7 +54,7 @@ Public Class Form1
     Private ServerStatus As Integer
     Private SocketListener As Net.Sockets.Socket
     '---Keep-Alive用
-    Private cntss As Integer = 0
+    Private AcceptStartCount As Integer = 0
     Private ParamTimeOut As Integer
     Private GCookie_Header As String
     Private GURLString As String
@@ -179,8 +179,8 @@ Public Class Form1
         ipEndLocal = New System.Net.IPEndPoint(ipAddress, PortNumber)
         'Keep-Alive用
         ClientAccesses = New ArrayList
-        cntss += 1
-        If (cntss = 1) Then
+        AcceptStartCount += 1
+        If (AcceptStartCount = 1) Then
             'SocketListenerインスタンスの生成と、バインド
             SocketListener = New System.Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
             Try
@@ -222,7 +222,7 @@ Public Class Form1
         Dim SocketHandler As Net.Sockets.Socket
         '
         AcceptCount += 1
-        Dim LRFlg As Integer = AcceptCount Mod ThreadNumber
+        Dim TargetThread As Integer = AcceptCount Mod ThreadNumber
         'ブロックしていたメインスレッドのすべての処理を終了
         MREventUser.Reset()
         SyncLock WaitFlg
@@ -242,24 +242,24 @@ Public Class Form1
         'スレッド均等化
         '最少スレッド数を探す
         Dim MinUser As Integer = ThreadUserCount(0)
-        Dim ThreadCnt As Integer = 0
+        Dim MinUserThread As Integer = 0
         Dim i As Integer
         For i = 1 To ThreadNumber - 1
             If MinUser > ThreadUserCount(i) Then
                 MinUser = ThreadUserCount(i)
-                ThreadCnt = i
+                MinUserThread = i
             End If
         Next
-        LRFlg = ThreadCnt
+        TargetThread = MinUserThread
         '
         ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
-        Thread_ClientAccesses(ClientAccesses.Count) = LRFlg
-        ThreadUserCount(LRFlg) += 1
+        Thread_ClientAccesses(ClientAccesses.Count) = TargetThread
+        ThreadUserCount(TargetThread) += 1
         '
         ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
         Time_ClientAccesses(ClientAccesses.Count) = DateTime.Now
         '
-        MREventReceive = MREventReceiveList(LRFlg)
+        MREventReceive = MREventReceiveList(TargetThread)
         MREventReceive.Set()
     End Sub
     ''Receive Start----------------------------------------
@@ -302,11 +302,11 @@ Public Class Form1
             StateObj.sb.Append(System.Text.Encoding.Default.GetString(StateObj.buffer, 0, cnt))
 
             Dim ReceiveBuf As String
-            Dim endFlg As String
+            Dim HeaderEnd As Integer
             ReceiveBuf = StateObj.sb.ToString
             'データ受信完了
-            endFlg = InStr(ReceiveBuf, vbCrLf & vbCrLf)
-            If endFlg > 0 Then
+            HeaderEnd = InStr(ReceiveBuf, vbCrLf & vbCrLf)
+            If HeaderEnd > 0 Then
                 StateObj.sb.Remove(0, StateObj.sb.Length)
                 'Keep-Alive用 次の要求を受信
                 SocketHandler.BeginReceive(StateObj.buffer, 0, 1024, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf CallbackReceive), StateObj)
