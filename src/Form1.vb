@@ -375,11 +375,11 @@ Public Class Form1
         DispDataBuf = "---Webブラウザから受信した要求---" & CPARAM & strBuf
         Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
         'Webブラウザとの通信
-        Dim FlName As String = UCase(Mid(strBuf, 1, InStr(strBuf, " ") - 1))
+        Dim MethodName As String = UCase(Mid(strBuf, 1, InStr(strBuf, " ") - 1))
         '
         'Connection: close が送られてきた場合はセッションの中断を行う
         '
-        If (FlName = "GET") Or (FlName = "POST") Then
+        If (MethodName = "GET") Or (MethodName = "POST") Then
             If (InStr(LCase(strBuf), ("connection: close")) > 0) Then
                 ConCloseFlg = True
             End If
@@ -637,8 +637,7 @@ Public Class Form1
     End Sub
 
     Private Sub DataReadWrite(ByVal CliSock As Net.Sockets.TcpClient)
-        Dim FlName As String
-        Dim FName As String
+        Dim MessageType As String
         Dim strDataBuf As String
         'データ受信用
         Dim data(CliSock.ReceiveBufferSize) As Byte
@@ -653,19 +652,19 @@ Public Class Form1
             'バイナリデータを文字列へ変換する
             SReadStr = System.Text.Encoding.Default.GetString(data, 0, ReadCount)
             '画面表示
-            FlName = UCase(Mid(SReadStr, 1, InStr(SReadStr, " ") - 1))
+            MessageType = UCase(Mid(SReadStr, 1, InStr(SReadStr, " ") - 1))
             '
-            If FlName = "SYSTEM_MESSAGE" Then
+            If MessageType = "SYSTEM_MESSAGE" Then
                 '通信要求文字列の表示
                 DispDataBuf = CPARAM & "---受信した要求---" & CPARAM & SReadStr
                 Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
                 Dim posh As Integer
                 posh = InStr(SReadStr, "/")
-                Dim ReadFileName As String
-                ReadFileName = Mid(SReadStr, posh + 1, InStr(posh + 1, SReadStr, "/") - posh - 1)
+                Dim CommandName As String
+                CommandName = Mid(SReadStr, posh + 1, InStr(posh + 1, SReadStr, "/") - posh - 1)
                 'sendコマンドあり
                 '受信文字列解析                
-                Select Case LCase(ReadFileName)
+                Select Case LCase(CommandName)
                     Case "send"
                         '送信要求
                         Dim posi As Integer
