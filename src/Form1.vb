@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.IO.StreamReader
 Imports System.Xml
 Imports System.Web.HttpUtility
 
@@ -27,7 +26,7 @@ Public Class Form1
     Private AcceptThread As Threading.Thread
     Private ReceiveThread(0) As Threading.Thread
     Private ClientAccesses As ArrayList
-    Private FSocketHandler As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
+    Private FSocketHandler As Net.Sockets.Socket
     Private MREventReceiveList As ArrayList
     Private MREventReceive As New Threading.ManualResetEvent(False)
     Private MREventUser As New Threading.ManualResetEvent(False)
@@ -331,12 +330,11 @@ Public Class Form1
     End Sub
 
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
-        Dim cnt As Integer
         Dim ClSocket As Net.Sockets.Socket = ar.AsyncState(0)
         Dim i As Integer
         'Keep-Alive用
         Dim j As Integer
-        cnt = ClSocket.EndSend(ar)
+        ClSocket.EndSend(ar)
 
 
         Dim ObjIndex As Integer = -1
@@ -840,7 +838,6 @@ Public Class Form1
         Dim posp As Integer
         Dim posp2 As Integer
         Dim sURLParam As String
-        Dim sURLParam1 As String
 
         UrlRequest = ""
         posp = InStr(GURLString, strSParam + "=")
@@ -853,8 +850,7 @@ Public Class Form1
                 sURLParam = Mid(GURLString, posp + strSParam.Length + 1)
             End If
             '
-            sURLParam1 = System.Web.HttpUtility.UrlDecode(sURLParam, System.Text.Encoding.GetEncoding("SHIFT_JIS"))
-            UrlRequest = sURLParam1
+            UrlRequest = System.Web.HttpUtility.UrlDecode(sURLParam, System.Text.Encoding.GetEncoding("SHIFT_JIS"))
         End If
     End Function
     'POSTパラメータを探す
@@ -862,7 +858,6 @@ Public Class Form1
         Dim posp As Integer
         Dim posp2 As Integer
         Dim sFormParam As String
-        Dim sFormParam1 As String
         '
         posp = InStr(GRecBuff, strSParam + "=")
         FormRequest = ""
@@ -874,8 +869,7 @@ Public Class Form1
             End If
             sFormParam = Mid(GRecBuff, posp + strSParam.Length + 1, posp2 - (posp + strSParam.Length + 1))
             '
-            sFormParam1 = System.Web.HttpUtility.UrlDecode(sFormParam, System.Text.Encoding.GetEncoding("SHIFT_JIS"))
-            FormRequest = sFormParam1
+            FormRequest = System.Web.HttpUtility.UrlDecode(sFormParam, System.Text.Encoding.GetEncoding("SHIFT_JIS"))
         End If
     End Function
     '
