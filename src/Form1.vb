@@ -40,7 +40,7 @@ Public Class Form1
     Private DispDataBuf As String
     Private PortNumber As Integer
     Private ServiceDir As String
-    Private CPARAM As String = vbCrLf
+    Private CRLF As String = vbCrLf
     Private CloseFlg As Boolean = False
     Private ConCloseFlg As Boolean = False
     Private Mut As Threading.Mutex
@@ -187,7 +187,7 @@ Public Class Form1
                 'クライアントの接続を待機
                 SocketListener.Listen(100)
             Catch ex As Exception
-                DispDataBuf = ex.ToString & CPARAM
+                DispDataBuf = ex.ToString & CRLF
                 '画面表示
                 Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
 
@@ -200,7 +200,7 @@ Public Class Form1
         End If
         'バインド終了
         '画面表示
-        DispDataBuf = "ポート番号:" & PortNumber & CPARAM & "Webフォルダ:" & ServiceDir & CPARAM & "で起動しました。" & CPARAM
+        DispDataBuf = "ポート番号:" & PortNumber & CRLF & "Webフォルダ:" & ServiceDir & CRLF & "で起動しました。" & CRLF
         Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
 
         LinkLabel1.Links.Add(0, 18, "http://" & strLocal & ":" & PortNumber & "/webapp.shtml")
@@ -362,15 +362,15 @@ Public Class Form1
     'プログラム本体
     Private Function GetSendData(ByVal strBuf As String) As Byte()
         'GET,POST以外のメソッドには未実装と応答
-        Dim bData() As Byte = System.Text.Encoding.Default.GetBytes("HTTP/1.1 501 Not Implemented" & CPARAM & "Content-Length: 0" & CPARAM & CPARAM)
+        Dim bData() As Byte = System.Text.Encoding.Default.GetBytes("HTTP/1.1 501 Not Implemented" & CRLF & "Content-Length: 0" & CRLF & CRLF)
         'Connection: close の送受信の有無初期化
         ConCloseFlg = False
         'GET,POSTパラメータ分析用
-        GRecBuff = strBuf & CPARAM
+        GRecBuff = strBuf & CRLF
         'クッキーを初期化
         GCookie_Header = ""
         '受信結果を表示
-        DispDataBuf = "---Webブラウザから受信した要求---" & CPARAM & strBuf
+        DispDataBuf = "---Webブラウザから受信した要求---" & CRLF & strBuf
         Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
         'Webブラウザとの通信
         Dim MethodName As String = UCase(Mid(strBuf, 1, InStr(strBuf, " ") - 1))
@@ -412,9 +412,9 @@ Public Class Form1
                     sr.Close()
                 Catch ex As Exception
                     'ファイル読み込みに失敗した場合
-                    DispDataBuf = ex.ToString & CPARAM
+                    DispDataBuf = ex.ToString & CRLF
                     Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
-                    sHttpResp = "HTTP/1.1 404 Not Found" & CPARAM & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(ex.ToString()) & CPARAM & CPARAM & ex.ToString()
+                    sHttpResp = "HTTP/1.1 404 Not Found" & CRLF & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(ex.ToString()) & CRLF & CRLF & ex.ToString()
                     bData = System.Text.Encoding.Default.GetBytes(sHttpResp)
                     Return bData
                 End Try
@@ -425,7 +425,7 @@ Public Class Form1
                 sHttpResp = Add_Header(sHttpResp, FilePath)
                 bData = System.Text.Encoding.Default.GetBytes(sHttpResp)
                 '
-                DispDataBuf = "---Webブラウザへの応答---" & CPARAM & sHttpResp
+                DispDataBuf = "---Webブラウザへの応答---" & CRLF & sHttpResp
                 Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
             Else
                 '画像等の応答対応
@@ -436,11 +436,11 @@ Public Class Form1
                     bData = br.ReadBytes(CInt(FileLen(FilePath)))
                     br.Close()
                     'HTTPレスポンスヘッダを付ける
-                    bData = System.Text.Encoding.Default.GetBytes("HTTP/1.1 200 OK" & CPARAM & "Content-Length: " & bData.Length & CPARAM & CPARAM).Concat(bData).ToArray()
+                    bData = System.Text.Encoding.Default.GetBytes("HTTP/1.1 200 OK" & CRLF & "Content-Length: " & bData.Length & CRLF & CRLF).Concat(bData).ToArray()
                 Catch ex As Exception
-                    DispDataBuf = ex.ToString & CPARAM
+                    DispDataBuf = ex.ToString & CRLF
                     Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
-                    sHttpResp = "HTTP/1.1 404 Not Found" & CPARAM & "Connection: close" & CPARAM & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(ex.ToString) & CPARAM & CPARAM & ex.ToString
+                    sHttpResp = "HTTP/1.1 404 Not Found" & CRLF & "Connection: close" & CRLF & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(ex.ToString) & CRLF & CRLF & ex.ToString
                     bData = System.Text.Encoding.Default.GetBytes(sHttpResp)
                     Return bData
                 End Try
@@ -469,32 +469,32 @@ Public Class Form1
     Private Function Add_Header(ByVal strData As String, ByVal strFilePath As String) As String
         Dim strRet As String
         'HTTPレスポンスヘッダ
-        strRet = "HTTP/1.1 200 OK" & CPARAM _
-        & "Server: .NET Web Server" & CPARAM
-        strRet = strRet & "Date: " & Format(Now.ToUniversalTime, "R") & CPARAM
-        strRet = strRet & "Last-Modified: " & Format(File.GetLastWriteTimeUtc(strFilePath), "R") & CPARAM
-        strRet = strRet & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(strData) & CPARAM
+        strRet = "HTTP/1.1 200 OK" & CRLF _
+        & "Server: .NET Web Server" & CRLF
+        strRet = strRet & "Date: " & Format(Now.ToUniversalTime, "R") & CRLF
+        strRet = strRet & "Last-Modified: " & Format(File.GetLastWriteTimeUtc(strFilePath), "R") & CRLF
+        strRet = strRet & "Content-Length: " & System.Text.Encoding.Default.GetByteCount(strData) & CRLF
         'Connection: close が送られてきた場合は通信を中断
         'Keep-Aliveは常に有効
         If ConCloseFlg = True Then
-            strRet = strRet & "Connection: close " & CPARAM
+            strRet = strRet & "Connection: close " & CRLF
         End If
 
-        strRet = strRet & "Content-Type: text/html; charset=shift_jis" & CPARAM
+        strRet = strRet & "Content-Type: text/html; charset=shift_jis" & CRLF
 
         'Cookie作成
         If GCookie_Header <> "" Then
-            strRet = strRet & "Set-Cookie: " & GCookie_Header & CPARAM
+            strRet = strRet & "Set-Cookie: " & GCookie_Header & CRLF
         End If
 
-        strRet = strRet & CPARAM
+        strRet = strRet & CRLF
         strRet = strRet & strData
 
         Return strRet
     End Function
     '画面表示
     Private Sub DispReceiveData()
-        txtInfo.Text = CPARAM & DispDataBuf & CPARAM & txtInfo.Text
+        txtInfo.Text = CRLF & DispDataBuf & CRLF & txtInfo.Text
     End Sub
     Public Function GetPathName() As String
         Dim sPathName As String
@@ -654,7 +654,7 @@ Public Class Form1
             '
             If MessageType = "SYSTEM_MESSAGE" Then
                 '通信要求文字列の表示
-                DispDataBuf = CPARAM & "---受信した要求---" & CPARAM & SReadStr
+                DispDataBuf = CRLF & "---受信した要求---" & CRLF & SReadStr
                 Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
                 Dim posh As Integer
                 posh = InStr(SReadStr, "/")
@@ -677,7 +677,7 @@ Public Class Form1
                         'System.Byte型応答用配列 dataを送信する
                         '応答文字列の表示
                         '表示
-                        DispDataBuf = CPARAM & "---応答---" & CPARAM & "XMLファイルを更新しました。"
+                        DispDataBuf = CRLF & "---応答---" & CRLF & "XMLファイルを更新しました。"
                         Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
                     Case "getinfo"
                         '情報要求
@@ -691,7 +691,7 @@ Public Class Form1
                         networkStream.Write(data, 0, data.Length)
                         '応答文字列の表示
                         '表示
-                        DispDataBuf = CPARAM & "---応答---" & CPARAM & strDataBuf
+                        DispDataBuf = CRLF & "---応答---" & CRLF & strDataBuf
                         Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
                     Case "start"
                         'サーバー開始
@@ -706,7 +706,7 @@ Public Class Form1
                         networkStream.Write(data, 0, data.Length)
                         '文字列の表示
                         '表示
-                        DispDataBuf = CPARAM & "---応答---" & CPARAM & strDataBuf
+                        DispDataBuf = CRLF & "---応答---" & CRLF & strDataBuf
                         Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
                     Case "stop"
                         'サーバー停止
@@ -721,12 +721,12 @@ Public Class Form1
                         networkStream.Write(data, 0, data.Length)
                         '文字列の表示
                         '表示
-                        DispDataBuf = CPARAM & "---応答---" & CPARAM & strDataBuf
+                        DispDataBuf = CRLF & "---応答---" & CRLF & strDataBuf
                         Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
                 End Select
             End If
         Catch exx As Exception
-            DispDataBuf = CPARAM & exx.ToString
+            DispDataBuf = CRLF & exx.ToString
             Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
         End Try
 
@@ -795,7 +795,7 @@ Public Class Form1
                     CloseSocket.Shutdown(Net.Sockets.SocketShutdown.Both)
                     CloseSocket.Close()
                 Catch exx As Exception
-                    DispDataBuf = CPARAM & exx.ToString
+                    DispDataBuf = CRLF & exx.ToString
                     Me.Invoke(New AsyncServerDelegate(AddressOf DispReceiveData))
                 End Try
             End If
@@ -865,7 +865,7 @@ Public Class Form1
             '
             posp2 = InStr(posp + strSParam.Length + 1, GRecBuff, "&")
             If posp2 <= 0 Then
-                posp2 = InStr(posp + strSParam.Length + 1, GRecBuff, CPARAM)
+                posp2 = InStr(posp + strSParam.Length + 1, GRecBuff, CRLF)
             End If
             sFormParam = Mid(GRecBuff, posp + strSParam.Length + 1, posp2 - (posp + strSParam.Length + 1))
             '
