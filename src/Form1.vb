@@ -265,9 +265,9 @@ Public Class Form1
     Private Sub Receive()
         'このスレッドのイベント
         Dim MREventReceive As Threading.ManualResetEvent = MREventReceiveList(Array.IndexOf(ReceiveThread, Threading.Thread.CurrentThread))
-        'Receive象を取得するループ
+        '受信対象を取得するループ
         Do While True
-            'Receive象が取得されるまでブロック
+            '受信対象が取得されるまでブロック
             MREventReceive.WaitOne()
             '
             Dim StateObj As New StateObject
