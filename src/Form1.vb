@@ -28,7 +28,6 @@ Public Class Form1
     Private ClientAccesses As ArrayList
     Private FSocketHandler As Net.Sockets.Socket
     Private MREventReceiveList As ArrayList
-    Private MREventReceive As New Threading.ManualResetEvent(False)
     Private MREventUser As New Threading.ManualResetEvent(False)
     Private WaitFlg As New WaitFlgObject
     Private AcceptCount As Integer = 0
@@ -258,8 +257,7 @@ Public Class Form1
         ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
         Time_ClientAccesses(ClientAccesses.Count) = DateTime.Now
         '
-        MREventReceive = MREventReceiveList(TargetThread)
-        MREventReceive.Set()
+        MREventReceiveList(TargetThread).Set()
     End Sub
     ''Receive Start----------------------------------------
     Private Sub Receive()
