@@ -359,8 +359,7 @@ Public Class Form1
     End Sub
     'プログラム本体
     Private Function GetSendData(ByVal strBuf As String) As Byte()
-        'GET,POST以外のメソッドには未実装と応答
-        Dim bData() As Byte = System.Text.Encoding.Default.GetBytes("HTTP/1.1 501 Not Implemented" & CRLF & "Content-Length: 0" & CRLF & CRLF)
+        Dim bData() As Byte
         'Connection: close の送受信の有無初期化
         ConCloseFlg = False
         'GET,POSTパラメータ分析用
@@ -443,7 +442,9 @@ Public Class Form1
                     Return bData
                 End Try
             End If
-
+        Else
+            'GET,POST以外のメソッドには未実装と応答
+            bData = System.Text.Encoding.Default.GetBytes("HTTP/1.1 501 Not Implemented" & CRLF & "Content-Length: 0" & CRLF & CRLF)
         End If
 
         GRecBuff = ""
